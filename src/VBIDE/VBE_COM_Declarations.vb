@@ -99,4 +99,205 @@ Public Enum vbext_WindowState As Integer
     vbext_ws_Minimize = 1
     vbext_ws_Maximize = 2
 End Enum
+<ComImport> _
+<TypeIdentifier> _
+<Guid("8CDE9A34-5A6E-11D1-9B16-00A0C90F2744")> _
+Public Interface IDTExtensibility
+    <DispId(1)>
+    Sub OnConnection(<[In], MarshalAs(UnmanagedType.IDispatch)> ByVal VBInst As Object, <[In]> ByVal ConnectMode As vbext_ConnectMode, <[In], MarshalAs(UnmanagedType.Interface)> ByVal AddInInst As AddIn, <[In], MarshalAs(UnmanagedType.SafeArray, SafeArraySubType:=VarEnum.VT_VARIANT)> ByRef custom As System.Array)
+    <DispId(2)>
+    Sub OnDisconnection(<[In]> ByVal RemoveMode As vbext_DisconnectMode, <[In], MarshalAs(UnmanagedType.SafeArray, SafeArraySubType:=VarEnum.VT_VARIANT)> ByRef custom As System.Array)
+    <DispId(3)>
+    Sub OnAddInsUpdate(<[In], MarshalAs(UnmanagedType.SafeArray, SafeArraySubType:=VarEnum.VT_VARIANT)> ByRef custom As System.Array)
+    <DispId(4)>
+    Sub OnStartupComplete(<[In], MarshalAs(UnmanagedType.SafeArray, SafeArraySubType:=VarEnum.VT_VARIANT)> ByRef custom As System.Array)
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("DA936B62-AC8B-11D1-B6E5-00A0C90F2744")> _
+Public Interface AddIn
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("DA936B63-AC8B-11D1-B6E5-00A0C90F2744")> _
+Public Interface Addins
+    <DispId(2)>
+    Sub Update()
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E166-0000-0000-C000-000000000046")> _
+Public Interface VBE
+    <DispId(107)>
+    ReadOnly Property VBProjects As <MarshalAs(UnmanagedType.Interface)> VBProjects
+    <DispId(108)>
+    ReadOnly Property CommandBars As <MarshalAs(UnmanagedType.IDispatch)> Object
+    <DispId(110)>
+    ReadOnly Property Windows As <MarshalAs(UnmanagedType.Interface)> Windows
+    <DispId(111)>
+    ReadOnly Property Events As <MarshalAs(UnmanagedType.Interface)> Events
+    <DispId(126)>
+    ReadOnly Property MainWindow As <MarshalAs(UnmanagedType.Interface)> Window
+    <DispId(143)>
+    ReadOnly Property Addins As <MarshalAs(UnmanagedType.Interface)> Addins
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E167-0000-0000-C000-000000000046")> _
+Public Interface Events
+    <DispId(203)>
+    ReadOnly Property CommandBarEvents(<[In], MarshalAs(UnmanagedType.IDispatch)> ByVal CommandBarControl As Object) As <MarshalAs(UnmanagedType.Interface)> CommandBarEvents
+    <DispId(208)>
+    ReadOnly Property FileControlEvents(<[In], MarshalAs(UnmanagedType.Interface)> ByVal VBProject As VBProject) As <MarshalAs(UnmanagedType.Interface)> FileControlEvents
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E131-0000-0000-C000-000000000046")> _
+Public Interface CommandBarEvents
+    Event Click As _dispCommandBarControlEvents_ClickEventHandler
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E18B-0000-0000-C000-000000000046")> _
+Public Interface FileControlEvents
+    Event AfterCloseFile As _dispVBFileControlEvents_AfterCloseFileEventHandler
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E16A-0000-0000-C000-000000000046")> _
+Public Interface Windows
+    <DispId(-4)>
+    Function GetEnumerator() As IEnumerator
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E165-0000-0000-C000-000000000046")> _
+Public Interface VBProjects
+    <DispId(10)>
+    ReadOnly Property Count As Integer
+    <DispId(11)>
+    ReadOnly Property StartProject As <MarshalAs(UnmanagedType.Interface)> VBProject
+    <DispId(-4)>
+    Function GetEnumerator() As IEnumerator
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E160-0000-0000-C000-000000000046")> _
+Public Interface VBProject
+    <DispId(110)>
+    Property HelpFile As <MarshalAs(UnmanagedType.BStr)> String
+    <DispId(119)>
+    ReadOnly Property VBComponents As <MarshalAs(UnmanagedType.Interface)> VBComponents
+    <DispId(121)>
+    ReadOnly Property Name As <MarshalAs(UnmanagedType.BStr)> String
+    <DispId(123)>
+    ReadOnly Property Saved As Boolean
+    <DispId(131)>
+    ReadOnly Property FileName As <MarshalAs(UnmanagedType.BStr)> String
+    <DispId(133)>
+    Property IsDirty As Boolean
+    <DispId(135)>
+    Sub SaveAs(<[In], MarshalAs(UnmanagedType.BStr)> ByVal FileName As String)
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E162-0000-0000-C000-000000000046")> _
+Public Interface VBComponents
+    <DispId(0)>
+    Function Item(<[In], MarshalAs(UnmanagedType.Struct)> ByVal index As Object) As <MarshalAs(UnmanagedType.Interface)> VBComponent
+    <DispId(-4)>
+    Function GetEnumerator() As IEnumerator
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E164-0000-0000-C000-000000000046")> _
+Public Interface VBComponent
+    <DispId(0)>
+    Default ReadOnly Property FileNames(<[In]> ByVal index As Short) As <MarshalAs(UnmanagedType.BStr)> String
+    <DispId(1)>
+    ReadOnly Property FileCount As Short
+    <DispId(2)>
+    Sub SaveAs(<[In], MarshalAs(UnmanagedType.BStr)> ByVal FileName As String)
+    <DispId(3)>
+    Property IsDirty As Boolean
+    <DispId(5)>
+    ReadOnly Property VBE As <MarshalAs(UnmanagedType.Interface)> VBE
+    <DispId(8)>
+    ReadOnly Property Properties As <MarshalAs(UnmanagedType.Interface)> Properties
+    <DispId(9)>
+    ReadOnly Property Designer As <MarshalAs(UnmanagedType.IDispatch)> Object
+    <DispId(10)>
+    Function DesignerWindow() As <MarshalAs(UnmanagedType.Interface)> Window
+    <DispId(12)>
+    Sub Activate()
+    <DispId(13)>
+    Sub Reload()
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E188-0000-0000-C000-000000000046")> _
+Public Interface Properties
+    <DispId(0)>
+    Function Item(<[In], MarshalAs(UnmanagedType.Struct)> ByVal index As Object) As <MarshalAs(UnmanagedType.Interface)> [Property]
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E18C-0000-0000-C000-000000000046")> _
+Public Interface [Property]
+    <DispId(0)>
+    Property Value As <MarshalAs(UnmanagedType.Struct)> Object
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E119-0000-0000-C000-000000000046")> _
+Public Interface VBControls
+    <DispId(10)>
+    ReadOnly Property Count As Integer
+    <DispId(-4)>
+    Function GetEnumerator() As IEnumerator
+End Interface
+
+<ComImport> _
+<TypeIdentifier> _
+<Guid("0002E117-0000-0000-C000-000000000046")> _
+Public Interface VBControl
+    <DispId(2)>
+    ReadOnly Property Properties As <MarshalAs(UnmanagedType.Interface)> Properties
+    <DispId(13)>
+    ReadOnly Property ControlObject As <MarshalAs(UnmanagedType.IDispatch)> Object
+    <DispId(14)>
+    ReadOnly Property Container As <MarshalAs(UnmanagedType.IDispatch)> Object
+    <DispId(15)>
+    ReadOnly Property ContainedVBControls As <MarshalAs(UnmanagedType.Interface)> VBControls
+End Interface
+
+<TypeIdentifier("ef404e00-eda6-101a-8daf-00dd010f7ebb", "VBIDE.vbext_ComponentType")>
+<Guid("0002E151-0000-0000-C000-000000000046")>
+Public Enum vbext_ComponentType As Integer
+    vbext_ct_StdModule = 1
+    vbext_ct_ClassModule = 2
+    vbext_ct_MSForm = 3
+    vbext_ct_ResFile = 4
+    vbext_ct_VBForm = 5
+    vbext_ct_VBMDIForm = 6
+    vbext_ct_PropPage = 7
+    vbext_ct_UserControl = 8
+    vbext_ct_DocObject = 9
+    vbext_ct_RelatedDocument = 10
+    vbext_ct_ActiveXDesigner = 11
+End Enum
 End Namespace

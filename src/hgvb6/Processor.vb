@@ -764,7 +764,7 @@ Public Class Processor
                 ' help.htm is copied from the help editor's projectfolder only when none exists
                 ' yet.
                 If Not File.Exists(helpFile) Then
-                    Dim source As String = Path.Combine(Path.Combine(hgaddin2.Utils.HelpEditorPath(), "projectfolder"), "help.htm")
+                    Dim source As String = Path.Combine(hgaddin2.Utils.HelpEditorPath(), "..", "projectfolder", "help.htm")
                     If File.Exists(source) Then
                         File.Copy(source, helpFile)
                     End If

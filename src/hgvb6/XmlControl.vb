@@ -7,6 +7,34 @@ Public Class XmlControl
 
     Private mcolControls As Collection
 
+    Private Sub Class_Initialize_Renamed()
+        mcolControls = New Collection
+        _labels = New List(Of XmlControl)
+        mstrText = String.Empty
+        mstrCaption = String.Empty
+        mstrDescription = String.Empty
+        mstrAccessibleName = String.Empty
+        mstrAccessibleDescription = String.Empty
+        mstrTagName = String.Empty
+        mstrName = String.Empty
+        mstrClassName = String.Empty
+        mstrOriginalClassName = String.Empty
+        mstrPicFullPath = String.Empty
+        mstrHtmlBookMarkName = String.Empty
+        mstrBookmark = String.Empty
+        mstrParentControlName = String.Empty
+        mstrControlSectionName = String.Empty
+        ' An absent Visible attribute means visible; -1 marks a missing tab rectangle and tab page.
+        mfVisible = True
+        mintTabLeft = -1
+        mintTabPageIndex = -1
+    End Sub
+
+    Public Sub New()
+        MyBase.New()
+        Class_Initialize_Renamed()
+    End Sub
+
     Private mstrAccessibleName As String
     Private mstrAccessibleDescription As String
     Private mstrTagName As String
