@@ -19,8 +19,13 @@ Public NotInheritable Class Utils
         Process.Start(HelpEditorPath(), """" & hhp & """")
     End Sub
 
+    ''' <summary>Shows the folder in the file manager: Explorer on Windows, xdg-open elsewhere.</summary>
     Public Shared Sub OpenFolder(ByVal folder As String)
-        Process.Start(folder)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            Process.Start(folder)
+        Else
+            Process.Start("xdg-open", """" & folder & """")
+        End If
     End Sub
 
     ''' <summary>

@@ -1,0 +1,176 @@
+Imports System.Drawing
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports hgaddin2
+Imports hgvb6
+
+''' <summary>
+''' One test a job, each through the add-in as the IDE stand-in loads it, on a copy of
+''' examples/Project1.
+''' </summary>
+Public Class JobTests
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "hgvb6-jobs-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _vbp As String = Path.Combine(_dir, "Project1.vbp")
+    Private ReadOnly _hhp As String = Path.Combine(_dir, "Help", "Project1.hhp")
+
+    Public Sub New()
+        Dim example = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "examples", "Project1"))
+        For Each f In Directory.GetFiles(example, "*", SearchOption.AllDirectories)
+            Dim target = Path.Combine(_dir, f.Substring(example.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.Copy(f, target)
+        Next
+        ' The output folder is "opened" by a stand-in xdg-open that records it.
+        Dim bin = Directory.CreateDirectory(Path.Combine(_dir, "bin")).FullName
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Path.Combine(bin, "opened.txt") & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(bin, "xdg-open") & """").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
+    ''' <summary>The host's part: the IDE with the projects, and the add-in connected.</summary>
+    Private Function Connect(ide As VBE, ByRef addIn As Object) As VBE
+        ide.MainForm.Show()
+        addIn = CreateObject("hgvb6.Connect")
+        addIn.OnConnection(ide, 0, New AddIn(), New Object() {})
+        addIn.OnStartupComplete(New Object() {})
+        Return ide
+    End Function
+
+    Private Shared Function ToolsItems(ide As VBE) As String()
+        Return CType(ide.MainForm.MainMenuStrip.Items(1), ToolStripMenuItem).DropDownItems.OfType(Of ToolStripMenuItem).Select(Function(m) m.Text).ToArray()
+    End Function
+
+    ''' <summary>Processor.Start as the dialog's OK starts it, behind the licence check.</summary>
+    Private Sub Generate(ide As VBE, root As String, Optional hhp As String = "", Optional helpFile As String = "", Optional script As Boolean = False)
+        AppSettings.ResetParameters()
+        AppSettings.HelpProjectFile = hhp
+        AppSettings.RootFolder = root
+        AppSettings.HelpProvider = helpFile
+        AppSettings.AddJavaScript = script
+        Directory.CreateDirectory(root)
+        GetType(Processor).GetMethod("Start", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Processor(), {ide})
+    End Sub
+
+    <Fact>
+    Public Sub Job1_LoadAndUnload()
+        UI.Run(Sub()
+                   Dim addIn As Object = Nothing
+                   Dim ide = Connect(New VBE(), addIn)
+                   Assert.Contains("Help Generator", ToolsItems(ide))
+                   addIn.OnDisconnection(0, New Object() {})
+                   Assert.DoesNotContain("Help Generator", ToolsItems(ide))
+                   ide.MainForm.Dispose()
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job2_ClickChecksProjectsThenLicence()
+        UI.Run(Sub()
+                   Using dialogs As New Dialogs()
+                       Dim addIn As Object = Nothing
+                       Dim ide = Connect(New VBE(), addIn)
+                       Dim click = Sub() ide.CommandBars("Tools").Controls("Help Generator").Execute()
+                       click()
+                       Dim unsaved = ide.NewProject()
+                       click()
+                       ide.CloseProject(unsaved)
+                       Dim project = ide.OpenProject(_vbp)
+                       ' A run finished on this start project refuses another until it is closed.
+                       addIn.GetType().GetField("_lastVBProjectFile", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(addIn, _vbp)
+                       click()
+                       ide.CloseProject(project)
+                       ide.OpenProject(_vbp)
+                       click()
+                       Assert.Equal({"Help Generator: Open any project or project group",
+                                     "Help Generator: Project " & unsaved.Name & " is not saved",
+                                     "Help Generator: Help Generator was already running for this VB project." & vbCrLf & "Please reopen the project if you want to run Help Generator again.",
+                                     "Help Generator: No licence found for Help Generator"}, dialogs.Texts)
+                       Assert.False(Directory.Exists(Path.Combine(_dir, "xml")))
+                       ide.MainForm.Dispose()
+                   End Using
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job3_SettingsDialog()
+        UI.Run(Sub()
+                   Using dialogs As New Dialogs(), form As New AddinStartForm()
+                       dialogs.OnDialog = Sub(f)
+                                              Dim d = CType(f, AddinStartForm)
+                                              d.txtHelpProjectFile.Text = _hhp
+                                              d.txtRootFolder.Text = Path.Combine(_dir, "out")
+                                              d.txtHelpProvider.Text = "Project1.chm"
+                                              d.chkAddJavaScript.Checked = True
+                                              d.btnOK.PerformClick()
+                                          End Sub
+                       form.ProjectName = "Project1"
+                       AppSettings.FramePage = "old.htm"
+                       Assert.Equal(DialogResult.OK, form.ShowDialog())
+                       AppSettings.ResetParameters()
+                       AppSettings.HelpProjectFile = form.HelpProjectFile
+                       AppSettings.RootFolder = form.RootFolder
+                       AppSettings.HelpProvider = form.HelpProvider
+                       AppSettings.AddJavaScript = form.AddJavaScript
+                       AppSettings.FramePage = form.FramePage
+                       Assert.Equal("", AppSettings.FramePage)
+                       Assert.True(AppSettings.AddJavaScript And AppSettings.AddHelpProvider)
+                       Assert.Equal(Path.Combine(_dir, "out", "images"), AppSettings.PictureFolder)
+                       Assert.True(Directory.Exists(AppSettings.XmlFolder))
+                       Assert.Equal(Path.Combine(_dir, "Help", "map.h"), AppSettings.MapFile)
+                   End Using
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Job4_GenerateWithoutHelpProject()
+        Dim root = Path.Combine(_dir, "out")
+        UI.Run(Sub()
+                   Using dialogs As New Dialogs()
+                       Dim addIn As Object = Nothing
+                       Dim ide = Connect(New VBE(), addIn)
+                       ide.OpenProject(_vbp)
+                       Generate(ide, root)
+                       Assert.Contains("Process completed: Help topic pages and screenshots are created for the 3 forms", dialogs.AllText())
+                       ide.MainForm.Dispose()
+                   End Using
+               End Sub)
+        For Each name In {"frmMain", "frmAbout", "ctlPicker"}
+            Assert.True(File.Exists(Path.Combine(root, "xml", name & ".xml")), name)
+            Using picture As New Bitmap(Path.Combine(root, "images", name & ".png"))
+                Assert.True(Enumerable.Range(0, picture.Width).Select(Function(x) picture.GetPixel(x, picture.Height \ 2).ToArgb()).Distinct().Count() > 1, name & " is blank")
+            End Using
+        Next
+        Using picture As New Bitmap(Path.Combine(root, "images", "frmMain.png"))
+            Assert.True(picture.Width >= 480 AndAlso picture.Height >= 360, picture.Size.ToString())
+        End Using
+        Dim page = File.ReadAllText(Path.Combine(root, "frmMain.htm"))
+        For Each caption In {"<title>Customer</title>", "images/frmMain.png", "First name", "Gender", "General", "Address", "Options", "Open", "Ready", "Exit"}
+            Assert.Contains(caption, page)
+        Next
+        Assert.True(Regex.Matches(page, "<area ").Count >= 10)
+        Assert.Contains("<a name=""chkNews""><b>Send newsletter</b></a>", page)
+        Assert.False(File.Exists(Path.Combine(root, "forms.htm")))
+        Assert.Equal(root, File.ReadAllText(Path.Combine(_dir, "bin", "opened.txt")).Trim())
+        Assert.Equal({"Frame1.png", "SSTab1_0.png", "SSTab1_1.png", "SSTab1_2.png", "StatusBar1.png", "Toolbar1.png", "ctlPicker.png", "frmAbout.png", "frmMain.png"},
+                     Directory.GetFiles(Path.Combine(root, "images")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
+
+        ' Without the stylesheet each form is reported and gets no page.
+        Dim xsl = AppSettings.Forms2htmlFile
+        File.Move(xsl, xsl & ".away")
+        Try
+            UI.Run(Sub()
+                       Using dialogs As New Dialogs()
+                           Dim addIn As Object = Nothing
+                           Dim ide = Connect(New VBE(), addIn)
+                           ide.OpenProject(_vbp)
+                           Generate(ide, Path.Combine(_dir, "out2"))
+                           Assert.Contains(": File " & xsl & " not found", dialogs.AllText())
+                           ide.MainForm.Dispose()
+                       End Using
+                   End Sub)
+        Finally
+            File.Move(xsl & ".away", xsl)
+        End Try
+        Assert.Empty(Directory.GetFiles(Path.Combine(_dir, "out2"), "*.htm"))
+    End Sub
+End Class
