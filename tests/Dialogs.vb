@@ -2,7 +2,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Answers the message boxes and dialogs that the code under test opens: a timer on the UI thread
-''' finds the open MessageBox form, records "title: text" and clicks the wanted button; any other
+''' finds the open MessageBox form, records "title: text" and clicks the wanted button (or its only one); any other
 ''' modal form is handed to OnDialog.
 ''' </summary>
 Friend Class Dialogs
@@ -22,8 +22,9 @@ Friend Class Dialogs
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If f.GetType().Name = "MessageBoxForm" Then
                 Texts.Add(f.Text & ": " & CStr(Field(f, "msgbox_text")))
-                Dim buttons = CType(Field(f, "buttons"), Button())
-                buttons.First(Function(b) b IsNot Nothing AndAlso b.Text.Replace("&", "") = Answer).PerformClick()
+                Dim buttons = CType(Field(f, "buttons"), Button()).Where(Function(b) b IsNot Nothing)
+                Dim wanted = If(buttons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = Answer), buttons.First())
+                wanted.PerformClick()
             ElseIf f.Modal AndAlso OnDialog IsNot Nothing Then
                 OnDialog(f)
             End If

@@ -173,4 +173,91 @@ Public Class JobTests
         End Try
         Assert.Empty(Directory.GetFiles(Path.Combine(_dir, "out2"), "*.htm"))
     End Sub
+    <Fact>
+    Public Sub Job5_GenerateIntoHelpProject()
+        Dim help = Path.GetDirectoryName(_hhp)
+        Dim editor = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "HelpEditor", "bin", "Debug", "net48", "HelpEditor.exe"))
+        Dim opened = Path.Combine(Path.GetDirectoryName(editor), "opened.txt")
+        File.Delete(opened)
+        Dim index As String = Nothing
+        Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Help Generator\HelpEditor", "Path", editor)
+        Try
+            For pass = 1 To 2
+                UI.Run(Sub()
+                           Using dialogs As New Dialogs()
+                               Dim addIn As Object = Nothing
+                               Dim ide = Connect(New VBE(), addIn)
+                               ide.OpenProject(_vbp)
+                               Generate(ide, help, _hhp, Path.Combine(help, "Project1.chm"), True)
+                               Assert.Contains("Process completed", dialogs.AllText())
+                               ide.MainForm.Dispose()
+                           End Using
+                       End Sub)
+                If pass = 1 Then index = File.ReadAllText(Path.Combine(help, "Project1.hhk"))
+            Next
+        Finally
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\Help Generator")
+        End Try
+        Assert.True(File.Exists(Path.Combine(help, "forms.htm")))
+        Assert.Matches("<param name=""Name"" value=""Forms"">", File.ReadAllText(Path.Combine(help, "Project1.hhc")))
+        ' Each page's entries are written once in a run; the second run makes pages of new names.
+        For Each keyword In {"Customer", "About Project1", "First name", "Send newsletter", "Value"}
+            Assert.Equal(1, Regex.Matches(index, "value=""" & keyword & """").Count)
+        Next
+        Assert.Matches("HelpContextID\s*=\s*130", File.ReadAllText(Path.Combine(_dir, "frmMain.frm")))
+        Assert.Matches("HelpContextID\s*=\s*120", File.ReadAllText(Path.Combine(_dir, "Forms", "frmAbout.frm")))
+        Assert.Contains("HelpFile=""Project1.chm""", File.ReadAllText(_vbp))
+        Assert.Contains("IDH_frmMain", File.ReadAllText(Path.Combine(help, "alias.h")))
+        Assert.Matches("IDH_frmMain(_1)?\s+130", File.ReadAllText(Path.Combine(help, "map.h")))
+        For Each name In {"alias.h", "map.h"}
+            Assert.Single(Directory.GetFiles(help, name & ".*.bak"))
+        Next
+        Assert.Equal(_dir, File.ReadAllText(Path.Combine(help, "CopyHelpFileTo.txt")).Trim())
+        Assert.EndsWith("</script></body></html>", File.ReadAllText(Path.Combine(help, "frmMain.htm")).Trim())
+        Assert.True(File.Exists(Path.Combine(help, "help.htm")))
+        Dim deadline = Date.Now.AddSeconds(20)
+        While Not File.Exists(opened) AndAlso Date.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Contains(_hhp, File.ReadAllText(opened))
+    End Sub
+
+    <Fact>
+    Public Sub Job6_ReadOnlyFilesAskFirst()
+        File.SetAttributes(Path.Combine(_dir, "ctlPicker.ctl"), FileAttributes.ReadOnly)
+        UI.Run(Sub()
+                   Using dialogs As New Dialogs() With {.Answer = "No"}
+                       Dim addIn As Object = Nothing
+                       Dim ide = Connect(New VBE(), addIn)
+                       ide.OpenProject(_vbp)
+                       Generate(ide, Path.Combine(_dir, "out"))
+                       Assert.StartsWith("Under Source Control: One or more project items have not been checked out.", dialogs.Texts(0))
+                       Assert.Equal("Process fail: Help topic pages are not created", dialogs.Texts.Last())
+                       ide.MainForm.Dispose()
+                   End Using
+               End Sub)
+        Assert.False(Directory.Exists(Path.Combine(_dir, "out", "images")))
+    End Sub
+
+    <Fact>
+    Public Sub Job7_ErrorsAreLogged()
+        Dim root = Path.Combine(_dir, "out")
+        Directory.CreateDirectory(root)
+        File.WriteAllText(Path.Combine(root, "images"), "a file where the picture folder belongs")
+        Dim log = ExceptionManager.UnhandledExceptionManager.LogFile
+        Dim before = If(File.Exists(log), File.ReadAllText(log).Length, 0)
+        UI.Run(Sub()
+                   Using dialogs As New Dialogs()
+                       Dim addIn As Object = Nothing
+                       Dim ide = Connect(New VBE(), addIn)
+                       ide.OpenProject(_vbp)
+                       Generate(ide, root)
+                       Assert.Contains("Help Generator: There was an error in hgvb6.", dialogs.AllText())
+                       ide.MainForm.Dispose()
+                   End Using
+               End Sub)
+        Dim logged = File.ReadAllText(log).Substring(before)
+        Assert.Contains("There was an error in hgvb6. This may be due to a programming bug.", logged)
+        Assert.Contains("IOException", logged)
+    End Sub
 End Class
