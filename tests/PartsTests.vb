@@ -97,4 +97,43 @@ Public Class PartsTests
         Assert.Null(HtmlHelpContentTree.Utils.CreateIndexItem("", page, _dir, again, False))
         Assert.Equal("frmAbout.htm", HtmlHelpContentTree.Utils.CreateIndexItem("Customer", Path.Combine(_dir, "frmAbout.htm"), _dir, again, False).Local)
     End Sub
+    <Fact>
+    Public Sub FormDocumentComesBackAdjusted()
+        Dim doc As New XmlDocument()
+        doc.LoadXml("<VBForm Name='frmT' Text='Test' BorderStyle='0'>" &
+            "<ToolBars><Toolbar Name='Toolbar1' Caption='Toolbar1' Location='0, 0' Size='300, 20' TabIndex='0'><Controls><Button Name='Toolbar1_0' Caption='Open' Description='Open it' Index='1' /></Controls></Toolbar></ToolBars>" &
+            "<Menus><Menu Name='mnuFile' Caption='File'><MenuItems><Menu Name='mnuFileExit' Caption='Exit' /></MenuItems></Menu></Menus>" &
+            "<Controls>" &
+            "<TextBox Name='txtFirstName' Location='80, 30' Size='100, 20' TabIndex='2' />" &
+            "<Label Name='Label1' Caption='First name:' Location='10, 30' Size='60, 20' TabIndex='1' />" &
+            "<Label Name='Label2' Caption='Street' Location='200, 60' Size='60, 20' TabIndex='3' />" &
+            "<TextBox Name='txtStreet' Location='200, 80' Size='100, 20' TabIndex='4' />" &
+            "<Frame Name='Frame1' Caption='Gender' Location='10, 110' Size='150, 60' TabIndex='5'><Controls><OptionButton Name='optFemale' Location='10, 20' Size='80, 20' TabIndex='6' /></Controls></Frame>" &
+            "<TabControl Name='SSTab1' Caption='General' OriginalClassName='SSTab' Location='170, 110' Size='120, 80' TabIndex='7'><Controls>" &
+            "<Tab Name='SSTab1_0' Caption='General' Location='170, 110' Size='120, 80' TabPageTab='170,110,60,20' TabPageIndex='0'><Controls><CheckBox Name='chkNews' Caption='News' Location='5, 25' Size='80, 20' TabIndex='8' /></Controls></Tab>" &
+            "</Controls></TabControl>" &
+            "<CommandButton Name='cmdSaveAll' Location='90, 200' Size='70, 25' TabIndex='10' />" &
+            "<CommandButton Name='cmdSaveAll' Caption='Save' Location='10, 200' Size='70, 25' TabIndex='9' />" &
+            "</Controls>" &
+            "<StatusBars><StatusBar Name='StatusBar1' Location='0, 230' Size='300, 20' TabIndex='11' /></StatusBars></VBForm>")
+        hgaddin2.AppSettings.RootFolder = _dir
+        Dim form As New XmlForm(doc, Path.Combine(_dir, "images", "frmT.png"), Path.Combine(_dir, "frmT.htm"))
+        Dim result = form.XmlDocument().DocumentElement
+        Dim attr = Function(xpath As String, name As String) CType(result.SelectSingleNode(xpath), XmlElement).GetAttribute(name)
+        Assert.Equal({"Label1", "txtFirstName", "Label2", "txtStreet", "Frame1", "SSTab1", "cmdSaveAll", "cmdSaveAll"},
+                     result.SelectNodes("Controls/*").Cast(Of XmlElement).Select(Function(e) e.GetAttribute("Name")))
+        Assert.Equal({"First name", "First name", "Street", "Street", "Gender", "General", "Save", "Save All"},
+                     result.SelectNodes("Controls/*").Cast(Of XmlElement).Select(Function(e) e.GetAttribute("Caption")))
+        Assert.Equal("Female", attr("Controls/Frame/Controls/OptionButton", "Caption"))
+        Assert.Equal("Label1", attr("Controls/TextBox", "Bookmark"))
+        Assert.Equal("cmdSaveAll1", attr("Controls/CommandButton", "BookmarkName"))
+        ' The menu bar moves every hotspot of the form down by its height; nested ones are relative to their picture.
+        Assert.Equal("10,49,70,69", attr("Controls/Label", "HotSpot"))
+        Assert.Equal("5,25,85,45", attr("Controls/TabControl/Controls/Tab/Controls/CheckBox", "HotSpot"))
+        For Each picture In {"Controls/Frame", "Controls/TabControl/Controls/Tab", "ToolBars/Toolbar", "StatusBars/StatusBar"}
+            Assert.Equal(Path.Combine("images", attr(picture, "Name") & ".png"), attr(picture, "PicFileName"))
+        Next
+        Assert.Equal("Exit", attr("Menus/Menu[@Name='mnuFile']/MenuItems/Menu", "Caption"))
+        Assert.Equal("Open it", attr("ToolBars/Toolbar/Controls/Button", "Description"))
+    End Sub
 End Class
