@@ -10,7 +10,7 @@ Friend Class Dialogs
 
     Friend ReadOnly Texts As New List(Of String)
     Friend Answer As String = "OK"
-    Friend OnDialog As Action(Of Form)
+    Friend OnDialog As Action(Of Form) = Sub(f) f.Close()
     Private WithEvents _timer As New Timer With {.Interval = 50}
 
     Friend Sub New()

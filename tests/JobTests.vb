@@ -57,6 +57,7 @@ Public Class JobTests
                    Dim addIn As Object = Nothing
                    Dim ide = Connect(New VBE(), addIn)
                    Assert.Contains("Help Generator", ToolsItems(ide))
+                   Assert.Equal(New Size(16, 16), My.Resources.HelpGenerator16.Size)
                    addIn.OnDisconnection(0, New Object() {})
                    Assert.DoesNotContain("Help Generator", ToolsItems(ide))
                    ide.MainForm.Dispose()
