@@ -40,16 +40,29 @@ Public Class JobTests
         Return CType(ide.MainForm.MainMenuStrip.Items(1), ToolStripMenuItem).DropDownItems.OfType(Of ToolStripMenuItem).Select(Function(m) m.Text).ToArray()
     End Function
 
-    ''' <summary>Processor.Start as the dialog's OK starts it, behind the licence check.</summary>
-    Private Sub Generate(ide As VBE, root As String, Optional hhp As String = "", Optional helpFile As String = "", Optional script As Boolean = False)
-        AppSettings.ResetParameters()
-        AppSettings.HelpProjectFile = hhp
-        AppSettings.RootFolder = root
-        AppSettings.HelpProvider = helpFile
-        AppSettings.AddJavaScript = script
-        Directory.CreateDirectory(root)
-        GetType(Processor).GetMethod("Start", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Processor(), {ide})
-    End Sub
+    ''' <summary>
+    ''' The IDE with Project1 open and the add-in connected, then Processor.Start as the dialog's OK
+    ''' starts it, behind the licence check; gives back the message boxes it answered.
+    ''' </summary>
+    Private Function Generate(root As String, Optional hhp As String = "", Optional helpFile As String = "", Optional script As Boolean = False, Optional answer As String = "OK") As Dialogs
+        Dim dialogs As New Dialogs() With {.Answer = answer}
+        UI.Run(Sub()
+                   Using dialogs
+                       Dim addIn As Object = Nothing
+                       Dim ide = Connect(New VBE(), addIn)
+                       ide.OpenProject(_vbp)
+                       AppSettings.ResetParameters()
+                       AppSettings.HelpProjectFile = hhp
+                       AppSettings.RootFolder = root
+                       AppSettings.HelpProvider = helpFile
+                       AppSettings.AddJavaScript = script
+                       Directory.CreateDirectory(root)
+                       GetType(Processor).GetMethod("Start", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(New Processor(), {ide})
+                       ide.MainForm.Dispose()
+                   End Using
+               End Sub)
+        Return dialogs
+    End Function
 
     <Fact>
     Public Sub Job1_LoadAndUnload()
@@ -125,16 +138,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job4_GenerateWithoutHelpProject()
         Dim root = Path.Combine(_dir, "out")
-        UI.Run(Sub()
-                   Using dialogs As New Dialogs()
-                       Dim addIn As Object = Nothing
-                       Dim ide = Connect(New VBE(), addIn)
-                       ide.OpenProject(_vbp)
-                       Generate(ide, root)
-                       Assert.Contains("Process completed: Help topic pages and screenshots are created for the 3 forms", dialogs.AllText())
-                       ide.MainForm.Dispose()
-                   End Using
-               End Sub)
+        Assert.Contains("Process completed: Help topic pages and screenshots are created for the 3 forms", Generate(root).AllText())
         For Each name In {"frmMain", "frmAbout", "ctlPicker"}
             Assert.True(File.Exists(Path.Combine(root, "xml", name & ".xml")), name)
             Using picture As New Bitmap(Path.Combine(root, "images", name & ".png"))
@@ -159,16 +163,7 @@ Public Class JobTests
         Dim xsl = AppSettings.Forms2htmlFile
         File.Move(xsl, xsl & ".away")
         Try
-            UI.Run(Sub()
-                       Using dialogs As New Dialogs()
-                           Dim addIn As Object = Nothing
-                           Dim ide = Connect(New VBE(), addIn)
-                           ide.OpenProject(_vbp)
-                           Generate(ide, Path.Combine(_dir, "out2"))
-                           Assert.Contains(": File " & xsl & " not found", dialogs.AllText())
-                           ide.MainForm.Dispose()
-                       End Using
-                   End Sub)
+            Assert.Contains(": File " & xsl & " not found", Generate(Path.Combine(_dir, "out2")).AllText())
         Finally
             File.Move(xsl & ".away", xsl)
         End Try
@@ -184,16 +179,7 @@ Public Class JobTests
         Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Help Generator\HelpEditor", "Path", editor)
         Try
             For pass = 1 To 2
-                UI.Run(Sub()
-                           Using dialogs As New Dialogs()
-                               Dim addIn As Object = Nothing
-                               Dim ide = Connect(New VBE(), addIn)
-                               ide.OpenProject(_vbp)
-                               Generate(ide, help, _hhp, Path.Combine(help, "Project1.chm"), True)
-                               Assert.Contains("Process completed", dialogs.AllText())
-                               ide.MainForm.Dispose()
-                           End Using
-                       End Sub)
+                Assert.Contains("Process completed", Generate(help, _hhp, Path.Combine(help, "Project1.chm"), True).AllText())
                 If pass = 1 Then index = File.ReadAllText(Path.Combine(help, "Project1.hhk"))
             Next
         Finally
@@ -226,17 +212,9 @@ Public Class JobTests
     <Fact>
     Public Sub Job6_ReadOnlyFilesAskFirst()
         File.SetAttributes(Path.Combine(_dir, "ctlPicker.ctl"), FileAttributes.ReadOnly)
-        UI.Run(Sub()
-                   Using dialogs As New Dialogs() With {.Answer = "No"}
-                       Dim addIn As Object = Nothing
-                       Dim ide = Connect(New VBE(), addIn)
-                       ide.OpenProject(_vbp)
-                       Generate(ide, Path.Combine(_dir, "out"))
-                       Assert.StartsWith("Under Source Control: One or more project items have not been checked out.", dialogs.Texts(0))
-                       Assert.Equal("Process fail: Help topic pages are not created", dialogs.Texts.Last())
-                       ide.MainForm.Dispose()
-                   End Using
-               End Sub)
+        Dim dialogs = Generate(Path.Combine(_dir, "out"), answer:="No")
+        Assert.StartsWith("Under Source Control: One or more project items have not been checked out.", dialogs.Texts(0))
+        Assert.Equal("Process fail: Help topic pages are not created", dialogs.Texts.Last())
         Assert.False(Directory.Exists(Path.Combine(_dir, "out", "images")))
     End Sub
 
@@ -247,16 +225,7 @@ Public Class JobTests
         File.WriteAllText(Path.Combine(root, "images"), "a file where the picture folder belongs")
         Dim log = ExceptionManager.UnhandledExceptionManager.LogFile
         Dim before = If(File.Exists(log), File.ReadAllText(log).Length, 0)
-        UI.Run(Sub()
-                   Using dialogs As New Dialogs()
-                       Dim addIn As Object = Nothing
-                       Dim ide = Connect(New VBE(), addIn)
-                       ide.OpenProject(_vbp)
-                       Generate(ide, root)
-                       Assert.Contains("Help Generator: There was an error in hgvb6.", dialogs.AllText())
-                       ide.MainForm.Dispose()
-                   End Using
-               End Sub)
+        Assert.Contains("Help Generator: There was an error in hgvb6.", Generate(root).AllText())
         Dim logged = File.ReadAllText(log).Substring(before)
         Assert.Contains("There was an error in hgvb6. This may be due to a programming bug.", logged)
         Assert.Contains("IOException", logged)

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports System.Text.RegularExpressions
 Imports System.Web
 
 Namespace HtmlHelpContentTree
@@ -53,7 +52,7 @@ Public Class Utils
 
     ' Markup characters become entities and characters beyond ASCII become &#N;.
     Private Shared Function Encode(ByVal value As String) As String
-        Return Regex.Replace(HttpUtility.HtmlEncode(value), "[^\x00-\x7F]", Function(m) "&#" & AscW(m.Value) & ";")
+        Return hgutils.ProcessSpecialChars.ReplaceSpecialChars(HttpUtility.HtmlEncode(value))
     End Function
 End Class
 End Namespace
