@@ -59,12 +59,12 @@ Public NotInheritable Class User32
     End Function
 
     ''' <summary>
-    ''' The client area: 0, 0, width, height.
+    ''' The client area: 0, 0, width, height; a form's menu bar is not part of it.
     ''' </summary>
     Public Shared Function GetClientRectangle(ByVal hWnd As IntPtr) As Rectangle
         Dim c = Control.FromHandle(hWnd)
         If c Is Nothing Then Return Rectangle.Empty
-        Return New Rectangle(Point.Empty, c.ClientSize)
+        Return New Rectangle(0, 0, c.ClientSize.Width, c.ClientSize.Height - MenuBarHeight(c))
     End Function
 
     ''' <summary>
@@ -73,8 +73,15 @@ Public NotInheritable Class User32
     Public Shared Function ClientToScreen(ByVal hWnd As IntPtr, ByRef point As Point) As Boolean
         Dim c = Control.FromHandle(hWnd)
         If c Is Nothing Then Return False
-        point = c.PointToScreen(point)
+        point = c.PointToScreen(point + New Size(0, MenuBarHeight(c)))
         Return True
+    End Function
+
+    ' Windows' menu bar lies outside the client area; here it is a form's MainMenuStrip.
+    Private Shared Function MenuBarHeight(ByVal c As Control) As Integer
+        Dim f = TryCast(c, Form)
+        If f Is Nothing OrElse f.MainMenuStrip Is Nothing Then Return 0
+        Return f.MainMenuStrip.Height
     End Function
 End Class
 End Namespace

@@ -45,8 +45,10 @@ Public Class JobTests
     ''' starts it, behind the licence check; gives back the message boxes it answered.
     ''' </summary>
     Private Function Generate(root As String, Optional hhp As String = "", Optional helpFile As String = "", Optional script As Boolean = False, Optional answer As String = "OK") As Dialogs
-        Dim dialogs As New Dialogs() With {.Answer = answer}
+        Dim dialogs As Dialogs = Nothing
         UI.Run(Sub()
+                   ' Made on the UI thread: its timer ticks only through that thread's message loop.
+                   dialogs = New Dialogs() With {.Answer = answer}
                    Using dialogs
                        Dim addIn As Object = Nothing
                        Dim ide = Connect(New VBE(), addIn)
@@ -145,10 +147,13 @@ Public Class JobTests
                 Assert.True(Enumerable.Range(0, picture.Width).Select(Function(x) picture.GetPixel(x, picture.Height \ 2).ToArgb()).Distinct().Count() > 1, name & " is blank")
             End Using
         Next
+        Dim page = File.ReadAllText(Path.Combine(root, "frmMain.htm"))
         Using picture As New Bitmap(Path.Combine(root, "images", "frmMain.png"))
             Assert.True(picture.Width >= 480 AndAlso picture.Height >= 360, picture.Size.ToString())
+            ' Below the menu bar the hotspot of the text box beside "First name" lies on the white box.
+            Dim box = Regex.Matches(page, "coords=""(\d+),(\d+),(\d+),(\d+)"" href=""#Label1""").Cast(Of Match)().Last().Groups
+            Assert.Equal(Color.White.ToArgb(), picture.GetPixel((CInt(box(1).Value) + CInt(box(3).Value)) \ 2, (CInt(box(2).Value) + CInt(box(4).Value)) \ 2).ToArgb())
         End Using
-        Dim page = File.ReadAllText(Path.Combine(root, "frmMain.htm"))
         For Each caption In {"<title>Customer</title>", "images/frmMain.png", "First name", "Gender", "General", "Address", "Options", "Open", "Ready", "Exit"}
             Assert.Contains(caption, page)
         Next

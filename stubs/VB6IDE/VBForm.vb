@@ -22,8 +22,8 @@ Public Class VBForm
     End Sub
 
     ''' <summary>
-    ''' The form surface: a window with the form's caption and border whose client area is
-    ''' ClientWidth x ClientHeight, holding the controls drawn at their places.
+    ''' The form surface: a window with the form's caption, border and top-level menus, whose
+    ''' client area is ClientWidth x ClientHeight, holding the controls drawn at their places.
     ''' </summary>
     Friend Function BuildSurface() As Form
         Dim root = Parent.Root
@@ -36,6 +36,21 @@ Public Class VBForm
         For Each c In Top
             c.DrawOn(surface)
         Next
+        Dim menus = Top.Where(Function(c) c.ClassName = "Menu").ToList()
+        If menus.Count > 0 Then
+            ' The menu bar between the title bar and the controls; User32 answers it as outside
+            ' the client area, as Windows does.
+            Dim bar As New MenuStrip With {.AutoSize = False, .Height = SystemInformation.MenuHeight, .Dock = DockStyle.Top}
+            For Each m In menus
+                bar.Items.Add(CStr(m.Block.Prop("Caption")))
+            Next
+            For Each c As Control In surface.Controls
+                c.Top += bar.Height
+            Next
+            surface.ClientSize += New Size(0, bar.Height)
+            surface.Controls.Add(bar)
+            surface.MainMenuStrip = bar
+        End If
         Return surface
     End Function
 End Class
