@@ -135,5 +135,19 @@ Public Class PartsTests
         Next
         Assert.Equal("Exit", attr("Menus/Menu[@Name='mnuFile']/MenuItems/Menu", "Caption"))
         Assert.Equal("Open it", attr("ToolBars/Toolbar/Controls/Button", "Description"))
+
+        ' A Form element, from a file or a string, is read as a VBForm is; a child that cannot be read fails its parent.
+        Dim xmlFile = Path.Combine(_dir, "form.xml")
+        File.WriteAllText(xmlFile, "<MyXaml><Form Name='frmF' Text='F'><Controls><Label Name='Label1' Caption='One' /></Controls></Form></MyXaml>")
+        Dim loaded As New XmlForm(), fromString As New XmlForm()
+        loaded.Load(xmlFile)
+        fromString.LoadXml(File.ReadAllText(xmlFile))
+        For Each f In {loaded, fromString}
+            Assert.Equal("frmF", f.Name)
+            Assert.Equal(1, f.Controls.Count)
+        Next
+        Dim frame As New XmlControl()
+        frame.Init(1, Nothing)
+        Assert.NotEqual(0, frame.Parse("<Frame Name='Frame1'><Controls><!-- moved --><Label Name='Label2' /></Controls></Frame>"))
     End Sub
 End Class

@@ -68,9 +68,12 @@ Public Class Connect
     ''' <param name="custom">Unused.</param>
     Public Sub OnDisconnection(ByVal RemoveMode As VBIDE.vbext_DisconnectMode, ByRef custom As System.Array) Implements VBIDE.IDTExtensibility.OnDisconnection
         ' The button is deleted while the VBE object is still held, and only then is the VBE
-        ' object released.
+        ' object released, also when there is no button to delete.
         Try
             _mnuHelpGenerator.Delete()
+        Catch ex As Exception
+        End Try
+        Try
             _mnuHelpGenerator = Nothing
             _mnuHandlerHelpGenerator = Nothing
             _fileControlHandler = Nothing

@@ -65,6 +65,7 @@ Public Class Processor
         mWindows = Nothing
 
         If _xmlForms.Count > 0 Then
+            Dim editorOpened As Boolean = False
             Dim message = "Help topic pages and screenshots are created for the " & _xmlForms.Count.ToString() & " forms"
             message &= vbCrLf & vbCrLf
             message &= "The pages contain design time images. You can replace these by run time images using the Help Capture tool"
@@ -77,10 +78,10 @@ Public Class Processor
                 Dim path = hgaddin2.Utils.HelpEditorPath()
                 If File.Exists(path) Then
                     hgaddin2.Utils.OpenHelpEditor(AppSettings.HelpProjectFile)
-                    Return
+                    editorOpened = True
                 End If
             End If
-            hgaddin2.Utils.OpenFolder(AppSettings.RootFolder)
+            If Not editorOpened Then hgaddin2.Utils.OpenFolder(AppSettings.RootFolder)
         Else
             MessageBox.Show("Help topic pages are not created", "Process fail")
         End If
@@ -214,7 +215,8 @@ Public Class Processor
 
         Try
             Marshal.ReleaseComObject(op.FormActual)
-            Marshal.ReleaseComObject(op.ProjectItem.Component)
+            ' AssignHelpContextIds still uses the component when it runs; Start releases it then.
+            If Not (File.Exists(AppSettings.HelpProjectFile) AndAlso AppSettings.AddHelpProvider) Then Marshal.ReleaseComObject(op.ProjectItem.Component)
         Catch ex As Exception
 
         End Try
@@ -866,11 +868,11 @@ Public Class Processor
         ' written holding forms only, e.g. the alias line "IDH_frmMain=<relative page path>" and
         ' the map line "#define IDH_frmMain<Tab>130".
         If File.Exists(aliasFile) Then
-            File.Move(aliasFile, aliasFile & "." & DateTime.Now.ToString("yyMMddhhmm") & ".bak")
+            File.Move(aliasFile, aliasFile & "." & DateTime.Now.ToString("yyMMddHHmmss") & ".bak")
         End If
 
         If File.Exists(mapFile) Then
-            File.Move(mapFile, mapFile & "." & DateTime.Now.ToString("yyMMddhhmm") & ".bak")
+            File.Move(mapFile, mapFile & "." & DateTime.Now.ToString("yyMMddHHmmss") & ".bak")
         End If
 
         Dim text_alias As String = String.Empty
@@ -1050,7 +1052,7 @@ Public Class Processor
             Next
 
             If Not found Then Return Nothing
-            If level * 2 < parts.Length Then
+            If level + 2 < parts.Length Then
                 Try
                     levels = component.ContainedVBControls
                 Catch e As Exception

@@ -166,7 +166,7 @@ L0:
 				Case "Top"
 					varValue = robjComp.Top
 				Case "Width"
-					varValue = robjComp.Height
+					varValue = robjComp.Width
 				Case "Height"
 					varValue = robjComp.Height
 				Case "Hwnd"
@@ -212,8 +212,8 @@ L0:
 
 		' At design time the value comes from the designer's Properties collection. If that read
 		' fails with error 438 (member not supported), control resumes once at L0 and reads the
-		' member directly; intCalledMeAlready stops a second failure from looping. Other errors
-		' leave the result Nothing.
+		' member directly; intCalledMeAlready stops a second failure from looping. A HelpContextId
+		' that cannot be read gives -1; other errors leave the result Nothing.
 		On Error GoTo L2
 
 		Dim prp As Object = Nothing
@@ -274,6 +274,7 @@ L1:
 L2:
 		If vstrPropertyName = "HelpContextId" Then
 			prp = -1
+			Resume L1
 		Else
 			If intCalledMeAlready = 0 Then
 				intCalledMeAlready = intCalledMeAlready + 1
@@ -1479,6 +1480,7 @@ L2:
 		Dim t As Integer
 
 		Dim ctlTabLeft, ctlTabTop, ctlTabWidth, ctlTabHeight As Integer
+		Dim elementStarted As Boolean = False
 
 		Try
 			strControlName = ControlNameGet(TheControl)
@@ -1510,6 +1512,7 @@ L2:
 				strControlType = "TabControl"
 			End If
             xmlTextWriter.WriteStartElement(strControlType)
+            elementStarted = True
 
             ControlAttributesXML(xmlTextWriter, intLevel, strControlName, strControlCaption, _
                 intLeft, intTop, intWidth, intHeight, intThisTabIdx, intThisControlIdx, strControlDescription, "", _
@@ -1651,6 +1654,9 @@ L2:
             xmlTextWriter.WriteEndElement()    ' object
 
         Catch ex As Exception
+            Processor.ReportError(ex)
+            ' The control's element is closed, so that the next control is written as its sibling.
+            If elementStarted Then xmlTextWriter.WriteEndElement()
         End Try
 
     End Sub

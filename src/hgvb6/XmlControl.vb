@@ -100,7 +100,7 @@ Public Class XmlControl
         End Get
         Set(ByVal vstrText As String)
             mstrText = vstrText
-            ' HasCaption is only ever raised here; setting empty text does not clear it.
+            ' Setting empty text does not clear HasCaption.
             If vstrText.Length > 0 Then
                 mfHasCaption = True
             End If
@@ -452,7 +452,7 @@ Public Class XmlControl
 330:    mstrPicFullPath = vstrPicFullPath
 
 340:    mintHelpContextId = ToInteger(GetXmlAttributeValue(objControlFeatureNode.Attributes("HelpContextId")))
-350:    If mstrText.Length > 0 Then mfHasCaption = True
+350:    If mstrCaption.Length > 0 Then mfHasCaption = True
         'Parse Width/Height property
 360:    vstrSize = GetXmlAttributeValue(objControlFeatureNode.Attributes("Size"))
 370:    If vstrSize.Length > 0 Then
@@ -490,7 +490,7 @@ Public Class XmlControl
 550:    End If
 
         'Parse Level property
-560:    mintLevel = ToInteger(GetXmlAttributeValue(objControlFeatureNode.Attributes("Level")))
+560:    If objControlFeatureNode.Attributes("Level") IsNot Nothing Then mintLevel = ToInteger(GetXmlAttributeValue(objControlFeatureNode.Attributes("Level")))
 
 570:    mintTabIndex = ToInteger(GetXmlAttributeValue(objControlFeatureNode.Attributes("TabIndex")))
 
@@ -554,6 +554,7 @@ Public Class XmlControl
 970:                    lngErrNum = objControl.Parse(objControlNode.OuterXml)
 
 980:                    If lngErrNum <> 0 Then
+                            Parse = lngErrNum
 1040:                       Exit For
 1060:                   Else
                             'The parsed control information is 

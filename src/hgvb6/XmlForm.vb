@@ -602,9 +602,11 @@ Err_LoadXML:
 
         ' Load the passed in string as an XML doc
         vxdocForm.LoadXml(XmlStr)
-        ' Only a root element named VBForm is accepted. Any other root raises the error below,
-        ' which goes to Err_Parse and returns that number with every field left as it was.
+        ' A root element named VBForm, or Form as Load and LoadXml find it, is accepted. Any other
+        ' root raises the error below, which goes to Err_Parse and returns that number with every
+        ' field left as it was.
         vntXmlNode = vxdocForm.SelectSingleNode("VBForm")
+        If vntXmlNode Is Nothing Then vntXmlNode = vxdocForm.SelectSingleNode("Form")
 
         ' Locate the startpoint
         If vntXmlNode Is Nothing = True Then
@@ -617,7 +619,7 @@ Err_LoadXML:
             ' mstrType names the root element both for the XPath queries below and for the element
             ' XmlDocument writes, so reading and writing use the same name.
             mintSourceObjectType = 2
-            mstrType = "VBForm"
+            mstrType = vntXmlNode.Name
 
         End If
 
@@ -733,7 +735,8 @@ Err_LoadXML:
 
         ' Controls
         Dim xControlsCollection As Xml.XmlNode
-        ' The first Controls node under a VBForm element anywhere in the document is used.
+        ' The first Controls node under an element named like the root, anywhere in the document,
+        ' is used.
         xControlsCollection = vxdocForm.SelectSingleNode("//" & mstrType & "/Controls")
 
 
@@ -755,10 +758,11 @@ Err_LoadXML:
                         vxctlControl.Init(1, Me)
 
                         lngRet = vxctlControl.Parse(vntXmlNode.OuterXml)
-                        ' A non-zero result from a control's Parse stops at that node. Later
-                        ' controls, the bookmark names and the reset of the documented collections
-                        ' are all skipped.
+                        ' A non-zero result from a control's Parse stops at that node and is
+                        ' returned. Later controls, the bookmark names and the reset of the
+                        ' documented collections are all skipped.
                         If lngRet Then
+                            Parse = lngRet
                             GoTo Exit_Parse
                         End If
 
