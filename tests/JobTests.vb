@@ -161,8 +161,10 @@ Public Class JobTests
         Assert.Contains("<a name=""chkNews""><b>Send newsletter</b></a>", page)
         Assert.False(File.Exists(Path.Combine(root, "forms.htm")))
         Assert.Equal(root, File.ReadAllText(Path.Combine(_dir, "bin", "opened.txt")).Trim())
-        Assert.Equal({"Frame1.png", "SSTab1_0.png", "SSTab1_1.png", "SSTab1_2.png", "StatusBar1.png", "Toolbar1.png", "ctlPicker.png", "frmAbout.png", "frmMain.png"},
+        Assert.Equal({"Frame1.png", "Frame2.png", "SSTab1_0.png", "SSTab1_1.png", "SSTab1_2.png", "StatusBar1.png", "Toolbar1.png", "ctlPicker.png", "frmAbout.png", "frmMain.png"},
                      Directory.GetFiles(Path.Combine(root, "images")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
+        ' The pages of the tab control inside the Details frame are cut where the frame puts them, one a page.
+        Assert.Equal(3, {"SSTab1_0", "SSTab1_1", "SSTab1_2"}.Select(Function(n) Convert.ToBase64String(File.ReadAllBytes(Path.Combine(root, "images", n & ".png")))).Distinct().Count())
 
         ' Without the stylesheet each form is reported and gets no page.
         Dim xsl = AppSettings.Forms2htmlFile

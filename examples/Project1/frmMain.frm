@@ -62,69 +62,77 @@ Begin VB.Form frmMain
          EndProperty
       EndProperty
    End
-   Begin TabDlg.SSTab SSTab1 
-      Height          =   2475
-      Left            =   3600
-      TabIndex        =   11
-      Top             =   780
-      Width           =   3480
-      _ExtentX        =   6138
-      _ExtentY        =   4366
-      _Version        =   393216
-      Tabs            =   3
-      TabsPerRow      =   3
-      TabHeight       =   520
-      TabCaption(0)   =   "General"
-      Tab(0).ControlEnabled=   -1  'True
-      Tab(0).Control(0)=   "Label3"
-      Tab(0).Control(1)=   "txtEmail"
-      Tab(0).ControlCount=   2
-      TabCaption(1)   =   "Address"
-      Tab(1).ControlEnabled=   0   'False
-      Tab(1).Control(0)=   "Label4"
-      Tab(1).Control(1)=   "txtStreet"
-      Tab(1).ControlCount=   2
-      TabCaption(2)   =   "Options"
-      Tab(2).ControlEnabled=   0   'False
-      Tab(2).Control(0)=   "chkNews"
-      Tab(2).ControlCount=   1
-      Begin VB.CheckBox chkNews 
-         Caption         =   "Send &newsletter"
-         Height          =   255
-         Left            =   -74880
-         TabIndex        =   16
-         Top             =   480
-         Width           =   2055
-      End
-      Begin VB.TextBox txtStreet 
-         Height          =   315
-         Left            =   -73800
-         TabIndex        =   15
-         Top             =   420
-         Width           =   2160
-      End
-      Begin VB.Label Label4 
-         Caption         =   "&Street:"
-         Height          =   255
-         Left            =   -74880
-         TabIndex        =   14
-         Top             =   480
-         Width           =   975
-      End
-      Begin VB.TextBox txtEmail 
-         Height          =   315
-         Left            =   1200
-         TabIndex        =   13
-         Top             =   420
-         Width           =   2160
-      End
-      Begin VB.Label Label3 
-         Caption         =   "&E-mail:"
-         Height          =   255
-         Left            =   120
-         TabIndex        =   12
-         Top             =   480
-         Width           =   975
+   Begin VB.Frame Frame2 
+      Caption         =   "Details"
+      Height          =   2800
+      Left            =   3540
+      TabIndex        =   17
+      Top             =   600
+      Width           =   3600
+      Begin TabDlg.SSTab SSTab1 
+         Height          =   2475
+         Left            =   60
+         TabIndex        =   11
+         Top             =   200
+         Width           =   3480
+         _ExtentX        =   6138
+         _ExtentY        =   4366
+         _Version        =   393216
+         Tabs            =   3
+         TabsPerRow      =   3
+         TabHeight       =   520
+         TabCaption(0)   =   "General"
+         Tab(0).ControlEnabled=   -1  'True
+         Tab(0).Control(0)=   "Label3"
+         Tab(0).Control(1)=   "txtEmail"
+         Tab(0).ControlCount=   2
+         TabCaption(1)   =   "Address"
+         Tab(1).ControlEnabled=   0   'False
+         Tab(1).Control(0)=   "Label4"
+         Tab(1).Control(1)=   "txtStreet"
+         Tab(1).ControlCount=   2
+         TabCaption(2)   =   "Options"
+         Tab(2).ControlEnabled=   0   'False
+         Tab(2).Control(0)=   "chkNews"
+         Tab(2).ControlCount=   1
+         Begin VB.CheckBox chkNews 
+            Caption         =   "Send &newsletter"
+            Height          =   255
+            Left            =   -74880
+            TabIndex        =   16
+            Top             =   480
+            Width           =   2055
+         End
+         Begin VB.TextBox txtStreet 
+            Height          =   315
+            Left            =   -73800
+            TabIndex        =   15
+            Top             =   420
+            Width           =   2160
+         End
+         Begin VB.Label Label4 
+            Caption         =   "&Street:"
+            Height          =   255
+            Left            =   -74880
+            TabIndex        =   14
+            Top             =   480
+            Width           =   975
+         End
+         Begin VB.TextBox txtEmail 
+            Height          =   315
+            Left            =   1200
+            TabIndex        =   13
+            Top             =   420
+            Width           =   2160
+         End
+         Begin VB.Label Label3 
+            Caption         =   "&E-mail:"
+            Height          =   255
+            Left            =   120
+            TabIndex        =   12
+            Top             =   480
+            Width           =   975
+         End
       End
    End
    Begin VB.Frame Frame1 

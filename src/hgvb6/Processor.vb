@@ -281,8 +281,14 @@ Public Class Processor
                 With xmlControl
                     ' The picture is cut from the form window at the control's Left, Top, Width
                     ' and Height, so the control's area must be showing in the form window when
-                    ' this runs.
-                    Dim image = ScreenshotHelper.CaptureWindow(formProcessor.GetComponentHwnd(formProcessor.ProjectItem.Component, formProcessor.FormActual), True, .Left, .Top, .Width, .Height)
+                    ' this runs. A nested control's Left and Top are within its container, so the
+                    ' containers' are added; a tab page already holds its tab control's.
+                    Dim left = .Left, top = .Top, container As XmlControl = xmlControl
+                    While Not container.ParentObjectIsForm
+                        container = container.Parent
+                        If container.ControlType <> "TabControl" Then left += container.Left : top += container.Top
+                    End While
+                    Dim image = ScreenshotHelper.CaptureWindow(formProcessor.GetComponentHwnd(formProcessor.ProjectItem.Component, formProcessor.FormActual), True, left, top, .Width, .Height)
                     image.Save(picturePath, ImageFormat.Png)
                 End With
             End If
