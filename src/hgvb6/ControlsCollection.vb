@@ -26,16 +26,16 @@ Class ControlsCollection
         mcolControls.Add(TheControl)
     End Sub
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mcolControls = New Collection
     End Sub
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         mcolControls = Nothing
     End Sub
 

@@ -23,14 +23,14 @@ Namespace hgvb6
 ''' It then updates the help project's contents, index, alias and map files.
 ''' </summary>
 Public Class Processor
-    Private _processedProjects As New List(Of Vbide.VBProject)
+    Private _processedProjects As New List(Of VBIDE.VBProject)
     ''' <summary>
     ''' _supportedProjectItems, used below, is the backing field Visual Basic creates for this
     ''' auto-property.
     ''' </summary>
     Friend Property SupportedProjectItems As New List(Of SupportedProjectItem)
     Private _xmlForms As New List(Of XmlForm)
-    Private mWindows As New List(Of Vbide.Window)
+    Private mWindows As New List(Of VBIDE.Window)
     Private mIsProcessAllowedUnderSourceControl As Boolean = False
     Private _helpContextIds As New List(Of Integer)
 
@@ -39,8 +39,8 @@ Public Class Processor
     ''' check this list to choose between hiding and closing a designer, so it must be filled before
     ''' ParseProjects runs. It stays valid only until it is set to Nothing below.
     ''' </summary>
-    Friend Sub Start(ByVal applicationObject As Vbide.VBE)
-        For Each w As Vbide.Window In applicationObject.Windows
+    Friend Sub Start(ByVal applicationObject As VBIDE.VBE)
+        For Each w As VBIDE.Window In applicationObject.Windows
             If (w.Visible) Then
                 mWindows.Add(w)
                 w.Visible = False
@@ -52,7 +52,7 @@ Public Class Processor
         Application.DoEvents()
 
         ' A window that can no longer be shown is skipped, so the rest are still restored.
-        For Each w As Vbide.Window In mWindows
+        For Each w As VBIDE.Window In mWindows
             Try
                 w.Visible = True
             Catch ex As Exception
@@ -121,7 +121,7 @@ Public Class Processor
         GC.Collect()
     End Sub
 
-    Private Sub ParseProjects(ByVal applicationObject As Vbide.VBE)
+    Private Sub ParseProjects(ByVal applicationObject As VBIDE.VBE)
         Try
             For Each project As VBProject In applicationObject.VBProjects
                 ' The question is asked at most once. After a Yes, the flag skips the check for
@@ -338,7 +338,7 @@ Public Class Processor
             controlPath = GetControlFullPath(parentControl) & "." & controlPath
         Else
             Dim parentForm As XmlForm = rctl.Parent
-            controlPath = parentForm.Type_ & "." & parentForm.Name & "." & controlPath
+            controlPath = parentForm.Type & "." & parentForm.Name & "." & controlPath
         End If
 
         Return controlPath
@@ -727,7 +727,7 @@ Public Class Processor
         UnhandledExceptionManager.ExceptionHandler(ex, userMessage, logMessage, technicalMessage)
     End Sub
 
-    Private Function StopProcessBecauseIsItemCheckedOut(ByVal applicationObject As Vbide.VBE, ByVal projectObject As VBProject) As Boolean
+    Private Function StopProcessBecauseIsItemCheckedOut(ByVal applicationObject As VBIDE.VBE, ByVal projectObject As VBProject) As Boolean
         If ProjectHasReadOnlyFiles(projectObject) Then
             If MessageBox.Show("One or more project items have not been checked out.As a result no changes can be made to them.Topic pages however will be generated." & vbCrLf & "Do you want to continue with the Help Generation process?", "Under Source Control", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 mIsProcessAllowedUnderSourceControl = True

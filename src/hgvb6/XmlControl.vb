@@ -7,7 +7,7 @@ Public Class XmlControl
 
     Private mcolControls As Collection
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
         mcolControls = New Collection
         _labels = New List(Of XmlControl)
         mstrText = String.Empty
@@ -32,7 +32,7 @@ Public Class XmlControl
 
     Public Sub New()
         MyBase.New()
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
 
     Private mstrAccessibleName As String

@@ -236,9 +236,9 @@ Public Class XmlForm
         End Set
     End Property
 
-    Friend ReadOnly Property Type_() As String
+    Friend ReadOnly Property Type() As String
         Get
-            Type_ = mstrType
+            Type = mstrType
         End Get
     End Property
 
