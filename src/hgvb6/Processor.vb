@@ -426,9 +426,8 @@ Public Class Processor
 
         ' VB6 project and form files are read with the system ANSI code page.
         Using reader = New StreamReader(filename, Encoding.Default)
-            Dim line = String.Empty
-
-            While (Me.InlineAssignHelper(line, reader.ReadLine()) IsNot Nothing)
+            While Not reader.EndOfStream
+                Dim line = reader.ReadLine()
                 Dim componentFilename = String.Empty
                 Dim componentKind As SupportedProjectItem.ComponentKind = SupportedProjectItem.ComponentKind.Undefined
 
@@ -477,11 +476,10 @@ Public Class Processor
         End Select
 
         Using reader = New StreamReader(componentFilename, Encoding.Default)
-            Dim line = String.Empty
             Dim startReadingProperties As Boolean = False
 
-            While (InlineAssignHelper(line, reader.ReadLine()) IsNot Nothing)
-                line = line.Trim()
+            While Not reader.EndOfStream
+                Dim line = reader.ReadLine().Trim()
                 If startReadingProperties = False Then
                     If line.StartsWith(searchString) Then
                         startReadingProperties = True
@@ -754,14 +752,12 @@ Public Class Processor
     End Function
 
     Public Function IsFileReadOnly(ByVal filepath As String) As Boolean
-        Dim returnvalue As Boolean = False
         ' A path that cannot be read counts as not read-only.
         Try
-            Dim TheseAttributes As New FileInfo(filepath)
-            Return TheseAttributes.IsReadOnly
+            Return New FileInfo(filepath).IsReadOnly
         Catch e As Exception
         End Try
-        Return returnvalue
+        Return False
     End Function
 
     Private Sub CopyHelpFile()
@@ -900,8 +896,7 @@ Public Class Processor
     ''' Returns the folder of the project file itself.
     ''' </summary>
     Private Function GetProjectOutputBuildFolder(ByVal proj As VBIDE.VBProject) As String
-        Dim folder As String = Path.GetDirectoryName(proj.FileName)
-        Return folder
+        Return Path.GetDirectoryName(proj.FileName)
     End Function
 
     ''' <summary>
@@ -974,15 +969,6 @@ Public Class Processor
     End Sub
 
     ''' <summary>
-    ''' Lets a While condition assign the line just read and test it, so the loop ends at end of
-    ''' file.
-    ''' </summary>
-    Private Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
-    End Function
-
-    ''' <summary>
     ''' Collects each distinct positive id of the form and all nested controls, so that
     ''' AssignHelpContextIds can start above the highest.
     ''' </summary>
@@ -1021,12 +1007,12 @@ Public Class Processor
     ''' level.
     ''' </summary>
     Private Function GetControlFromFullPath(ByVal controlPath As String, ByVal frmActual As Object) As Object
-        Dim component As VBControl = Nothing
+        Dim control As VBControl = Nothing
         Dim levels As Object = Nothing
-        Dim parent As Object = Nothing
+        Dim controlObject As Object = Nothing
 
         If controlPath.Length = 0 Then
-            Return component
+            Return control
         End If
 
         Dim parts As String() = controlPath.Split("."c)
@@ -1036,17 +1022,17 @@ Public Class Processor
         ' each control type. For "FormType.frmMain.TabControl.tabMain" the loop runs once, with
         ' level 3, and looks for "tabMain" among the form's VBControls.
         For level As Integer = 3 To parts.Length Step 2
-            component = Nothing
+            control = Nothing
             Dim found = False
 
-            For Each component In levels
+            For Each control In levels
                 Dim name As String = String.Empty
 
                 ' A control whose Name cannot be read keeps an empty name, and the search moves
                 ' on.
                 Try
-                    parent = component.ControlObject
-                    name = parent.GetType().InvokeMember("Name", BindingFlags.GetProperty, Nothing, parent, Nothing)
+                    controlObject = control.ControlObject
+                    name = controlObject.GetType().InvokeMember("Name", BindingFlags.GetProperty, Nothing, controlObject, Nothing)
                 Catch ex As Exception
 
                 End Try
@@ -1060,7 +1046,7 @@ Public Class Processor
             If Not found Then Return Nothing
             If level + 2 < parts.Length Then
                 Try
-                    levels = component.ContainedVBControls
+                    levels = control.ContainedVBControls
                 Catch e As Exception
                     levels = Nothing
                 End Try
@@ -1069,7 +1055,7 @@ Public Class Processor
             End If
         Next
 
-        Return parent
+        Return controlObject
     End Function
 End Class
 End Namespace
