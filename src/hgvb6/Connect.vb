@@ -112,10 +112,9 @@ Public Class Connect
 
 
         Dim doCheckSave As Boolean = True
-        Dim RtWindowsDirectory As String
-        RtWindowsDirectory = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Help Generator")
-        If Not Directory.Exists(RtWindowsDirectory) Then
-            Directory.CreateDirectory(RtWindowsDirectory)
+        Dim appDataFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Help Generator")
+        If Not Directory.Exists(appDataFolder) Then
+            Directory.CreateDirectory(appDataFolder)
         End If
 
 
@@ -154,12 +153,11 @@ Public Class Connect
         End If
 
 
-        Dim OpenFromForm As New AddinStartForm()
-        Using OpenFromForm
+        Using startForm As New AddinStartForm()
             ' The dialog is shown only when CheckLicense passes; otherwise the command does
             ' nothing further.
             If CheckLicense(AppSettings.AppProduct) Then
-                With OpenFromForm
+                With startForm
                     .ShowInTaskbar = False
                     .StartPosition = FormStartPosition.CenterParent
                     .ProjectName = _applicationObject.VBProjects.StartProject.Name

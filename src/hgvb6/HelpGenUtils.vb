@@ -170,7 +170,7 @@ Module HelpGenUtils
     End Function
 
     Friend Function GetWindowHwnd(ByVal HWNDVBIDE As Integer, ByVal CaptionToFind As String) As Integer
-        Dim HwndDialog As IntPtr = EnumerateBetWeenChildWindows(HWNDVBIDE, CaptionToFind)
+        Dim HwndDialog As IntPtr = EnumerateBetweenChildWindows(HWNDVBIDE, CaptionToFind)
         If HwndDialog <> IntPtr.Zero Then
             Dim HwndTreeDialog As IntPtr = getFirstChild(HwndDialog)
             If HwndTreeDialog <> IntPtr.Zero Then
@@ -189,32 +189,31 @@ Module HelpGenUtils
     Private Function getFirstChild(ByVal WndFather As Integer) As IntPtr
         getFirstChild = User32.GetWindow(WndFather, 5)
     End Function
-    Private Function EnumerateBetWeenChildWindows(ByVal WndFather As IntPtr, ByVal ToFind As String) As IntPtr
+    Private Function EnumerateBetweenChildWindows(ByVal WndFather As IntPtr, ByVal ToFind As String) As IntPtr
         Dim hWndChild As IntPtr = IntPtr.Zero
         Dim hWndChildsub As IntPtr = IntPtr.Zero
         hWndChild = User32.GetWindow(WndFather, 5)        '5(GW_CHILD)
-        EnumerateBetWeenChildWindows = IntPtr.Zero
+        EnumerateBetweenChildWindows = IntPtr.Zero
         While hWndChild <> IntPtr.Zero
             Dim iLen As Integer
             Dim sCaption As String
-            Dim retLen As Integer
             iLen = User32.GetWindowTextLength(hWndChild)
             iLen += 1
             ' The text is read into a 1024-character buffer and cut at the first null character.
             sCaption = New String(Chr(0), 1024)
-            retLen = User32.GetWindowText(hWndChild, sCaption, iLen)
+            User32.GetWindowText(hWndChild, sCaption, iLen)
             If InStr(sCaption, Chr(0)) Then
                 sCaption = Left(sCaption, InStr(sCaption, Chr(0)) - 1)
             End If
 
             If UCase(sCaption) = UCase(ToFind) Then
-                EnumerateBetWeenChildWindows = hWndChild
+                EnumerateBetweenChildWindows = hWndChild
                 Exit Function
             End If
             ' Depth-first search; the first match in child-before-sibling order is returned.
-            hWndChildsub = EnumerateBetWeenChildWindows(hWndChild, ToFind)
+            hWndChildsub = EnumerateBetweenChildWindows(hWndChild, ToFind)
             If hWndChildsub <> IntPtr.Zero Then
-                EnumerateBetWeenChildWindows = hWndChildsub
+                EnumerateBetweenChildWindows = hWndChildsub
                 Exit Function
             End If
 

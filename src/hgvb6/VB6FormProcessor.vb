@@ -642,11 +642,9 @@ L2:
 
 	' Obtain the Caption of the given target component's top-level window (form).
 	Private Function ComponentWindowCaptionGet(ByVal robjComp As Object) As String
-		Dim tmp As String
 		On Error GoTo L0
 		If Not _runtime Then
-			tmp = robjComp.DesignerWindow.Caption
-			Return tmp
+			Return robjComp.DesignerWindow.Caption
 		Else
 			Return robjComp.Caption
 		End If
@@ -910,10 +908,10 @@ L1:
 
 	' Gets the given control's Index and TabIndex.
 	Private Sub GetControlIndexes(ByVal rctl As Object, ByRef rlngTabIndex As Integer, ByRef rlngIndex As Integer)
-		' A failed read gives Nothing, which CLng turns into 0.
+		' A failed read gives Nothing, which CInt turns into 0.
 		On Error Resume Next
-		rlngTabIndex = CInt(CLng(PropertyValue(rctl, "TabIndex")))
-		rlngIndex = CInt(CLng(PropertyValue(rctl, "Index")))
+		rlngTabIndex = CInt(PropertyValue(rctl, "TabIndex"))
+		rlngIndex = CInt(PropertyValue(rctl, "Index"))
 	End Sub
 
 	' Obtain the name of the appropriate parent control for the given label; otherwise, obtain an empty string.
@@ -932,8 +930,7 @@ L1:
 		Dim objR As ObjectRectangle
 		Dim lScaleMode As GlobalDefsAndVars.ScaleModeConstants
 
-		Dim slng As Integer = ScaleMode(robjComp)
-		lScaleMode = CType(slng, GlobalDefsAndVars.ScaleModeConstants)
+		lScaleMode = CType(ScaleMode(robjComp), GlobalDefsAndVars.ScaleModeConstants)
 		CalcScaleMultipliers(lScaleMode, sngConstToMultiplyX, sngConstToMultiplyY, robjComp)
 		GetObjectRectangle(rctl, objR)
 		If MyContainerIsForm(rctl) Then
@@ -965,9 +962,8 @@ L1:
 		Dim lngTabs, lngTabsPerRow, lngRemainingRows As Integer
 		Dim singTabWidth, singTabHeight As Single
 
-		Dim slng As Integer = ScaleMode(robjComp)
 		Dim lScaleMode As GlobalDefsAndVars.ScaleModeConstants
-		lScaleMode = CType(slng, GlobalDefsAndVars.ScaleModeConstants)
+		lScaleMode = CType(ScaleMode(robjComp), GlobalDefsAndVars.ScaleModeConstants)
 		CalcScaleMultipliers(lScaleMode, sngConstToMultiplyX, sngConstToMultiplyY, robjComp)
 		GetObjectRectangle(rctl, objR)
 		GetControlRectangleInTwips(robjComp, rctl, lngCtlLeft, lngCtlTop, lngCtlWidth, lngCtlHeight)
@@ -1021,7 +1017,6 @@ L1:
 	Private Function HasStartUpPositionPrp(ByRef robj As Object) As Boolean
 		On Error GoTo L0
 
-		Dim synth As Boolean = False
 		Dim startup As Integer = robj.StartUpPosition
 		' True if operation succeeds
 		Return True
@@ -1062,12 +1057,10 @@ L0:
 		' Reads through PropertyValue first, then the members directly; when both fail, all four
 		' fields are -1.
 		On Error GoTo L1
-		Dim SaveObj As Object = robj
 		rObjectRectangle.Left = PropertyValue(robj, "Left")
 		rObjectRectangle.Top = PropertyValue(robj, "Top")
 		rObjectRectangle.Width = PropertyValue(robj, "Width")
 		rObjectRectangle.Height = PropertyValue(robj, "Height")
-		SaveObj = Nothing
 		Exit Sub
 L0:
 		On Error GoTo L2
@@ -1285,11 +1278,9 @@ L2:
             Exit Sub
         End If
 
-        Dim writer As XmlTextWriter = xmlTextWriter
-
-        writer.WriteStartElement(ObjectTypeName(menuEntry))
-        writer.WriteAttributeString("Name", VBControlname)
-        writer.WriteAttributeString("Caption", hgutils.ProcessSpecialChars.ReplaceSpecialChars(VBControlCaption))
+        xmlTextWriter.WriteStartElement(ObjectTypeName(menuEntry))
+        xmlTextWriter.WriteAttributeString("Name", VBControlname)
+        xmlTextWriter.WriteAttributeString("Caption", hgutils.ProcessSpecialChars.ReplaceSpecialChars(VBControlCaption))
 
         If menuEntry.ContainedVBControls.Count > 0 Then
             xmlTextWriter.WriteStartElement("MenuItems")
@@ -1300,8 +1291,7 @@ L2:
             xmlTextWriter.WriteEndElement() ' menuitems
         End If
 
-        writer.WriteEndElement() ' menu
-        writer = Nothing
+        xmlTextWriter.WriteEndElement() ' menu
 
     End Sub
 
@@ -1356,9 +1346,8 @@ L2:
 		Dim lngCtlLeft, lngCtlTop, lngCtlWidth, lngCtlHeight As Integer
 		Dim lngTabs As Integer
 		Dim lScaleMode As GlobalDefsAndVars.ScaleModeConstants
-		Dim slng As Integer = ScaleMode(robjComp)
 
-		lScaleMode = CType(slng, GlobalDefsAndVars.ScaleModeConstants)
+		lScaleMode = CType(ScaleMode(robjComp), GlobalDefsAndVars.ScaleModeConstants)
 
 		CalcScaleMultipliers(lScaleMode, sngConstToMultiplyX, sngConstToMultiplyY, robjComp)
 		GetObjectRectangle(rctl, objR)
@@ -1594,7 +1583,7 @@ L2:
                             ' read without switching again.
                             strControlCaption = TabPageCaptionGet(TheControl, t, False)
 
-                            Dim item As Object = TabPageControlsCollectionGet(TheControl, t).Items
+                            Dim tabPageControls As Object = TabPageControlsCollectionGet(TheControl, t).Items
 
                             strOriginalControlTypeName = ObjectTypeName(objPageTabX)
 
@@ -1625,17 +1614,17 @@ L2:
                             ControlAttributesXML(xmlTextWriter, intLevel + 1, strControlName & "_" & t, strControlCaption, intLeft, intTop, intWidth, intHeight, _
                                     intThisTabIdx, intThisControlIdx, strControlDescription, ctlTabTabArea, "", strOriginalControlTypeName, t)
 
-                            If Not item Is Nothing AndAlso item.Count > 0 Then
+                            If Not tabPageControls Is Nothing AndAlso tabPageControls.Count > 0 Then
                                 xmlTextWriter.WriteStartElement("Controls")
-                                For Each TabPageReturn As Object In item
-                                    If HasProperty(TabPageReturn, "Left") Then
-                                        Dim sngLeft As Single = TabPageReturn.Properties("Left").Value
+                                For Each tabPageControl As Object In tabPageControls
+                                    If HasProperty(tabPageControl, "Left") Then
+                                        Dim sngLeft As Single = tabPageControl.Properties("Left").Value
                                         ' SSTab keeps the controls of inactive pages at a negative
                                         ' Left, so only controls with a Left of zero or more,
                                         ' those of the active page, are written under this Tab.
                                         If sngLeft >= 0 Then
                                             CreateXMLFragmentForControl(xmlTextWriter, intLevel + 1, _
-                                                 formActual, TabPageReturn)
+                                                 formActual, tabPageControl)
                                         End If
                                     End If
                                 Next
@@ -1668,51 +1657,47 @@ L2:
 			ByVal vintTabIndex As Integer, ByVal vintIndex As Integer, ByVal vstrDescription As String, ByVal vstrTabPageTabArea As String, _
 			ByVal vstrParentControlName As String, ByVal vstrOriginalControlTypeName As String, ByVal vintTabPageIndex As Integer)
 
-        Dim writer As XmlTextWriter = xmlTextWriter
-
-        writer.WriteAttributeString("Name", vstrControlName)
+        xmlTextWriter.WriteAttributeString("Name", vstrControlName)
         ' Text and Caption always carry the same value.
-        writer.WriteAttributeString("Text", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrControlCaption))
-        writer.WriteAttributeString("Caption", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrControlCaption))
-        writer.WriteAttributeString("Location", vintLeft & ", " & vintTop)
-        writer.WriteAttributeString("Size", vintWidth & ", " & vintHeight)
+        xmlTextWriter.WriteAttributeString("Text", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrControlCaption))
+        xmlTextWriter.WriteAttributeString("Caption", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrControlCaption))
+        xmlTextWriter.WriteAttributeString("Location", vintLeft & ", " & vintTop)
+        xmlTextWriter.WriteAttributeString("Size", vintWidth & ", " & vintHeight)
 
         If Len(vstrTabPageTabArea) > 0 Then
-            writer.WriteAttributeString("TabPageTab", vstrTabPageTabArea)
+            xmlTextWriter.WriteAttributeString("TabPageTab", vstrTabPageTabArea)
         End If
 
         ' Callers pass -1 to leave TabIndex, and likewise TabPageIndex, out of the output.
         If vintTabIndex > -1 Then
-            writer.WriteAttributeString("TabIndex", vintTabIndex)
+            xmlTextWriter.WriteAttributeString("TabIndex", vintTabIndex)
         End If
 
         ' Index is written only above 0, so element 0 of a control array gets no Index attribute;
         ' its Name still carries "(0)".
         If vintIndex > 0 Then
-            writer.WriteAttributeString("Index", vintIndex)
+            xmlTextWriter.WriteAttributeString("Index", vintIndex)
         End If
 
         If Len(vstrDescription) > 0 Then
-            writer.WriteAttributeString("Description", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrDescription))
+            xmlTextWriter.WriteAttributeString("Description", hgutils.ProcessSpecialChars.ReplaceSpecialChars(vstrDescription))
         End If
 
         If Len(vstrParentControlName) > 0 Then
-            writer.WriteAttributeString("ParentControlName", vstrParentControlName)
+            xmlTextWriter.WriteAttributeString("ParentControlName", vstrParentControlName)
         End If
 
         If Len(vstrOriginalControlTypeName) > 0 Then
-            writer.WriteAttributeString("OriginalClassName", vstrOriginalControlTypeName)
+            xmlTextWriter.WriteAttributeString("OriginalClassName", vstrOriginalControlTypeName)
         End If
 
         If vintLevel > 0 Then
-            writer.WriteAttributeString("Level", vintLevel)
+            xmlTextWriter.WriteAttributeString("Level", vintLevel)
         End If
 
         If vintTabPageIndex > -1 Then
-            writer.WriteAttributeString("TabPageIndex", vintTabPageIndex)
+            xmlTextWriter.WriteAttributeString("TabPageIndex", vintTabPageIndex)
         End If
-
-        writer = Nothing
 
     End Sub
 

@@ -893,37 +893,24 @@ LocalErrHandler:
     End Property
     Friend ReadOnly Property TabHotSpotLeft() As Integer
         Get
-            Dim retVal As Integer
             ' Tab hotspots always add the client area offset. Unlike HotSpotLeft, there is no
             ' picture check and no Vista shift.
-            retVal = ClientAreaOffsetX + mintTabLeft
-            Return retVal
+            Return ClientAreaOffsetX + mintTabLeft
         End Get
     End Property
     Friend ReadOnly Property TabHotSpotTop() As Integer
         Get
-
-            Dim retVal As Integer
-            retVal = ClientAreaOffsetY + mintTabTop
-            Return retVal
+            Return ClientAreaOffsetY + mintTabTop
         End Get
     End Property
     Friend ReadOnly Property TabHotSpotRight() As Integer
         Get
-
-            Dim retVal As Integer
-            retVal = TabHotSpotLeft() + mintTabWidth
-
-            Return retVal
+            Return TabHotSpotLeft() + mintTabWidth
         End Get
     End Property
     Friend ReadOnly Property TabHotSpotBottom() As Integer
         Get
-
-            Dim retVal As Integer
-            retVal = TabHotSpotTop() + mintTabHeight
-
-            Return retVal
+            Return TabHotSpotTop() + mintTabHeight
         End Get
     End Property
     Friend ReadOnly Property IsTabPage() As Boolean

@@ -254,8 +254,7 @@ Public Class XmlForm
     ''' </summary>
     Friend ReadOnly Property PicLocalPath() As String
         Get
-            Dim result = IO.Path.Combine("images", System.IO.Path.GetFileName(mstrPicFullPath))
-            Return result
+            Return IO.Path.Combine("images", System.IO.Path.GetFileName(mstrPicFullPath))
         End Get
     End Property
 
