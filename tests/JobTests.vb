@@ -67,7 +67,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub Job1_LoadAndUnload()
+    Public Sub LoadAndUnload()
         UI.Run(Sub()
                    Dim addIn As Object = Nothing
                    Dim ide = Connect(New VBE(), addIn)
@@ -80,7 +80,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_ClickChecksProjectsThenLicence()
+    Public Sub ClickChecksProjectsThenLicence()
         UI.Run(Sub()
                    Using dialogs As New Dialogs()
                        Dim addIn As Object = Nothing
@@ -108,7 +108,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_SettingsDialog()
+    Public Sub SettingsDialog()
         UI.Run(Sub()
                    Using dialogs As New Dialogs(), form As New AddinStartForm()
                        dialogs.OnDialog = Sub(f)
@@ -138,7 +138,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job4_GenerateWithoutHelpProject()
+    Public Sub GenerateWithoutHelpProject()
         Dim root = Path.Combine(_dir, "out")
         Assert.Contains("Process completed: Help topic pages and screenshots are created for the 3 forms", Generate(root).AllText())
         For Each name In {"frmMain", "frmAbout", "ctlPicker"}
@@ -177,7 +177,7 @@ Public Class JobTests
         Assert.Empty(Directory.GetFiles(Path.Combine(_dir, "out2"), "*.htm"))
     End Sub
     <Fact>
-    Public Sub Job5_GenerateIntoHelpProject()
+    Public Sub GenerateIntoHelpProject()
         Dim help = Path.GetDirectoryName(_hhp)
         Dim editor = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "HelpEditor", "bin", "Debug", "net48", "HelpEditor.exe"))
         Dim opened = Path.Combine(Path.GetDirectoryName(editor), "opened.txt")
@@ -217,7 +217,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_ReadOnlyFilesAskFirst()
+    Public Sub ReadOnlyFilesAskFirst()
         File.SetAttributes(Path.Combine(_dir, "ctlPicker.ctl"), FileAttributes.ReadOnly)
         Dim dialogs = Generate(Path.Combine(_dir, "out"), answer:="No")
         Assert.StartsWith("Under Source Control: One or more project items have not been checked out.", dialogs.Texts(0))
@@ -226,7 +226,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job7_ErrorsAreLogged()
+    Public Sub ErrorsAreLogged()
         Dim root = Path.Combine(_dir, "out")
         Directory.CreateDirectory(root)
         File.WriteAllText(Path.Combine(root, "images"), "a file where the picture folder belongs")
