@@ -165,6 +165,9 @@ Public Class JobTests
                      Directory.GetFiles(Path.Combine(root, "images")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
         ' The pages of the tab control inside the Details frame are cut where the frame puts them, one a page.
         Assert.Equal(3, {"SSTab1_0", "SSTab1_1", "SSTab1_2"}.Select(Function(n) Convert.ToBase64String(File.ReadAllBytes(Path.Combine(root, "images", n & ".png")))).Distinct().Count())
+        ' In the frame's map each page's area is the tab control's.
+        Dim tabArea = Function(n As String) Regex.Match(page, "coords=""([\d,]+)"" href=""#" & n & """").Groups(1).Value
+        Assert.All({"SSTab1_0", "SSTab1_1", "SSTab1_2"}, Sub(n) Assert.Equal(tabArea("SSTab1"), tabArea(n)))
 
         ' Without the stylesheet each form is reported and gets no page.
         Dim xsl = AppSettings.Forms2htmlFile

@@ -265,6 +265,9 @@ Public Class XmlControl
                 Dim objXmlControl As XmlControl = Nothing
                 Try
                     objXmlControl = Parent
+                    ' A tab page has its tab control's rectangle, measured in the tab control's
+                    ' container, so the picture that counts is that container's.
+                    If mintTabPageIndex > -1 AndAlso Not objXmlControl.ParentObjectIsForm Then objXmlControl = objXmlControl.Parent
                     If Not String.IsNullOrEmpty(objXmlControl.PicFullPath) Then
                         vfNoClientAreaOffset = True
                     End If
@@ -299,6 +302,7 @@ Public Class XmlControl
                 Dim objXmlControl As XmlControl = Nothing
                 Try
                     objXmlControl = Parent
+                    If mintTabPageIndex > -1 AndAlso Not objXmlControl.ParentObjectIsForm Then objXmlControl = objXmlControl.Parent
                     If Not String.IsNullOrEmpty(objXmlControl.PicFullPath) Then
                         vfNoClientAreaOffset = True
                     End If
